@@ -652,7 +652,7 @@ Public Class CustomerSubRepository
         Try
             '初期処理
             With mcmdMate
-                .CommandType = CommandType.Text
+                .CommandType = System.Data.CommandType.Text
                 .CommandText = strSQL
                 .Connection = mobjcommDB.mcnnMate
             End With
@@ -825,7 +825,7 @@ Public Class CustomerSubRepository
         Try
             '初期処理
             With mcmdMate
-                .CommandType = CommandType.Text
+                .CommandType = System.Data.CommandType.Text
                 .CommandText = strSQL
                 .Connection = mobjcommDB.mcnnMate
             End With
