@@ -608,8 +608,8 @@ Public Class CustomerSubRepository
 
     End Function
     ''' <summary>
-    ''' False means either an exception or no rows. On True the open reader is left in mdrdMate for
-    ''' the caller to read and close.
+    ''' False means either an exception or no rows; after an exception mdrdMate is Nothing. On True
+    ''' the open reader is left in mdrdMate for the caller to read and close.
     ''' </summary>
     Private Function fncSQL_Read_Exec(strSQL As String) As Boolean
 
@@ -631,6 +631,7 @@ Public Class CustomerSubRepository
 
         Catch objErr
             '例外が発生した時の処理
+            mdrdMate = Nothing
             Call mobjcommDB.psbログ出力ERR(C_PGMID, strSQL, Nothing)
             fncSQL_Read_Exec = False
         End Try
@@ -674,8 +675,8 @@ Public Class CustomerSubRepository
     ''' <summary>
     ''' Moves every row of customer lngCCDF to customer lngCCD, then deletes the lngCCDF rows. All
     ''' writes go through the _No methods, so the caller owns the transaction. On False the rollback
-    ''' has already happened and the caller must not commit. With no source rows only the delete
-    ''' runs.
+    ''' has already happened and the caller must not commit; a failed select of the lngCCDF rows
+    ''' gives False too. With no source rows only the delete runs.
     ''' </summary>
     Public Function Fnc顧客番号変更(intKaisya As Integer, lngCCDF As Long, lngCCD As Long) As Boolean
         Dim strSQL As String
@@ -722,6 +723,9 @@ Public Class CustomerSubRepository
         End If
         If mdrdMate Is Nothing = False Then
             mdrdMate.Close()
+        Else
+            mtrnOracle.Rollback()
+            Return False
         End If
 
         For Each udtData In list

@@ -181,6 +181,12 @@ Public Class JobTests
         Assert.Equal(0L, Query("SELECT COUNT(*) AS V FROM KMFSUB WHERE CCD = :p0 AND TNMTNO <> :p1", 61, commDB.Xml初期設定.Xml端末))
         Assert.Equal(1, commDB.Xml初期設定.Xml端末)
         Assert.Equal(1, RowCount(62))
+
+        ' A failed select of the old customer's rows is no empty customer: nothing is deleted.
+        Exec("ALTER TABLE KMFSUB DROP COLUMN NM4")
+        repo.mtrnOracle = cnn.BeginTransaction()
+        Assert.False(repo.Fnc顧客番号変更(1, 62, 63))
+        Assert.Equal(1, RowCount(62))
     End Sub
 
     <Fact>
