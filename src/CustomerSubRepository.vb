@@ -1,7 +1,3 @@
-Imports clsCommDB.mclsCommDB
-Imports Oracle.DataAccess.Client.OracleDataReader
-Imports Oracle.DataAccess.Client.OracleCommand
-Imports Oracle.DataAccess.Client.OracleTransaction
 Imports clsBUMON
 
 Public Class CustomerSubRepository
@@ -653,7 +649,7 @@ Public Class CustomerSubRepository
         Try
             '初期処理
             With mcmdMate
-                .CommandType = System.Data.CommandType.Text
+                .CommandType = CommandType.Text
                 .CommandText = strSQL
                 .Connection = mobjcommDB.mcnnMate
             End With
@@ -829,7 +825,7 @@ Public Class CustomerSubRepository
         Try
             '初期処理
             With mcmdMate
-                .CommandType = System.Data.CommandType.Text
+                .CommandType = CommandType.Text
                 .CommandText = strSQL
                 .Connection = mobjcommDB.mcnnMate
             End With
