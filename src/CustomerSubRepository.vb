@@ -640,7 +640,6 @@ Public Class CustomerSubRepository
     ''' </summary>
     Private Function fncsql_write_Exec(strSQL As String) As Boolean
 
-        Dim intcnt As Integer
         Dim objErr As Exception
 
         '初期処理
@@ -654,7 +653,7 @@ Public Class CustomerSubRepository
                 .Connection = mobjcommDB.mcnnMate
             End With
             mcmdMate.Transaction = mtrnOracle
-            intcnt = mcmdMate.ExecuteNonQuery
+            mcmdMate.ExecuteNonQuery()
 
             mtrnOracle.Commit()
 
@@ -819,7 +818,6 @@ Public Class CustomerSubRepository
     ''' </summary>
     Public Function FncSQL_write_Exec_No(strSQL As String) As Boolean
 
-        Dim intcnt As Integer
         Dim objErr As Exception
 
         Try
@@ -830,7 +828,7 @@ Public Class CustomerSubRepository
                 .Connection = mobjcommDB.mcnnMate
             End With
             mcmdMate.Transaction = mtrnOracle
-            intcnt = mcmdMate.ExecuteNonQuery
+            mcmdMate.ExecuteNonQuery()
 
 
             FncSQL_write_Exec_No = True
