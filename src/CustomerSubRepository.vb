@@ -45,10 +45,10 @@ Public Class CustomerSubRepository
         PGMID = 16
     End Enum
     ''' <summary>
-    ''' Equals FieldIndex.DELDATE, the highest field fncUpDate can switch; fields after it are not
-    ''' controlled by the flag arrays.
+    ''' The highest field fncUpDate can switch; fields after it are not controlled by the flag
+    ''' arrays.
     ''' </summary>
-    Public C_MAX_FIELD As Integer = 10      '最大フィールド数
+    Public C_MAX_FIELD As Integer = FieldIndex.DELDATE      '最大フィールド数
     Public mtrnOracle As Oracle.DataAccess.Client.OracleTransaction
     Public mobjcommDB As clsCommDB.mclsCommDB
 
