@@ -168,7 +168,7 @@ Public Class CustomerSubRepository
     Public Function fncInsert() As Boolean
 
         Dim strSQL As String = ""
-        Dim strErrMsg As String
+        Dim strMsg As String
 
         ' Refreshes mintSYSDATE and mintSYSDATE_Time used below.
         Call mobjcommDB.pfcGetSysdate()
@@ -223,8 +223,8 @@ Public Class CustomerSubRepository
 
         If fncInsert = True Then
 
-            strErrMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
-            Call mobjcommDB.psbログ出力(strErrMsg & " を顧客SUBマスターに新規登録しました。")
+            strMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
+            Call mobjcommDB.psbログ出力(strMsg & " を顧客SUBマスターに新規登録しました。")
 
         End If
 
@@ -235,7 +235,7 @@ Public Class CustomerSubRepository
     Public Function fncInsert_No() As Boolean
 
         Dim strSQL As String = ""
-        Dim strErrMsg As String
+        Dim strMsg As String
 
         Call mobjcommDB.pfcGetSysdate()
 
@@ -289,8 +289,8 @@ Public Class CustomerSubRepository
 
         If fncInsert_No = True Then
 
-            strErrMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
-            Call mobjcommDB.psbログ出力(strErrMsg & " を顧客SUBマスターに新規登録しました。")
+            strMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
+            Call mobjcommDB.psbログ出力(strMsg & " を顧客SUBマスターに新規登録しました。")
 
         End If
 
@@ -306,7 +306,7 @@ Public Class CustomerSubRepository
 
         Dim strSQL As String = ""
         Dim blnStatus As Boolean
-        Dim strErrMsg As String
+        Dim strMsg As String
         Dim i As Integer
         Dim blnFlag() As Boolean
         ReDim blnFlag(C_MAX_FIELD)
@@ -369,8 +369,8 @@ Public Class CustomerSubRepository
 
         If blnStatus = True Then
 
-            strErrMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
-            Call mobjcommDB.psbログ出力(strErrMsg & " を顧客SUBマスターに変更登録しました。")
+            strMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
+            Call mobjcommDB.psbログ出力(strMsg & " を顧客SUBマスターに変更登録しました。")
 
         End If
 
@@ -384,7 +384,7 @@ Public Class CustomerSubRepository
 
         Dim strSQL As String = ""
         Dim blnStatus As Boolean
-        Dim strErrMsg As String
+        Dim strMsg As String
         Dim i As Integer
         Dim blnFlag() As Boolean
         ReDim blnFlag(C_MAX_FIELD)
@@ -447,8 +447,8 @@ Public Class CustomerSubRepository
 
         If blnStatus = True Then
 
-            strErrMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
-            Call mobjcommDB.psbログ出力(strErrMsg & " を顧客SUBマスターに変更登録しました。")
+            strMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", mudtData(0).lngCCD, mudtData(0).intMAIN, mudtData(0).intSUB)
+            Call mobjcommDB.psbログ出力(strMsg & " を顧客SUBマスターに変更登録しました。")
 
         End If
 
@@ -460,7 +460,7 @@ Public Class CustomerSubRepository
 
         Dim strSQL As String = ""
         Dim blnStatus As Boolean
-        Dim strErrMsg As String
+        Dim strMsg As String
 
         '***********************************************
         '***削除処理
@@ -477,9 +477,9 @@ Public Class CustomerSubRepository
 
         If blnStatus = True Then
 
-            strErrMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", lngCCD, intMain, intSub)
+            strMsg = String.Format("CCD={0}  MAIN={1}  SUB={2}", lngCCD, intMain, intSub)
 
-            Call mobjcommDB.psbログ出力(strErrMsg & " を顧客SUBマスターから削除しました。")
+            Call mobjcommDB.psbログ出力(strMsg & " を顧客SUBマスターから削除しました。")
 
         End If
 
