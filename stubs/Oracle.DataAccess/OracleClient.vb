@@ -1,6 +1,5 @@
 ' Stand-in for Oracle's Oracle.DataAccess client and the Oracle database behind it: the SQL runs
 ' on SQLite through Microsoft.Data.Sqlite. The connection string is SQLite's (Data Source=...).
-Imports Microsoft.Data.Sqlite
 
 Namespace Oracle.DataAccess.Client
 
