@@ -1,5 +1,5 @@
-''' <summary>One test for each job of CustomerSubRepository.</summary>
-Public Class JobTests
+''' <summary>One test for each operation of CustomerSubRepository.</summary>
+Public Class OperationTests
     Inherits RepositoryTest
 
     <Fact>
